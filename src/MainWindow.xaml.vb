@@ -881,10 +881,11 @@ Public Class MainWindow
             '■ 拡張子を抽出 対象の拡張子だけに分ける
             MediaFileName = MediaFileName.Where(Function(path As String) As Boolean
                                                     ' PureFilter holds each extension followed by the
-                                                    ' separator, e.g. ".mp4 .m4a ", and the separator is
-                                                    ' appended here too, so ".m4" becomes ".m4 " and
-                                                    ' does not match inside ".m4a ".
-                                                    Return PureFilter.Contains(IO.Path.GetExtension(path).ToLower & ExtensionsSeparator)
+                                                    ' separator, e.g. ".mp4 .m4a ". Both are searched
+                                                    ' with the separator on each side, so ".m4" becomes
+                                                    ' " .m4 " and does not match inside " .m4a ", and a
+                                                    ' file without an extension (" ") matches nothing.
+                                                    Return (ExtensionsSeparator & PureFilter).Contains(ExtensionsSeparator & IO.Path.GetExtension(path).ToLower & ExtensionsSeparator)
                                                 End Function).ToArray
 
             '■ ファイル名を数字として処理してソート
