@@ -47,7 +47,7 @@ Namespace Microsoft.WindowsAPICodePack.Dialogs
                 Dim picker As New Microsoft.Win32.OpenFileDialog With {
                     .Title = Title, .InitialDirectory = InitialDirectory, .Multiselect = Multiselect,
                     .Filter = String.Join("|", Filters.Select(Function(filter) filter.DisplayName & "|" & String.Join(";", filter.Extensions.Select(Function(extension) "*." & extension))))}
-                If picker.ShowDialog() <> True Then Return CommonFileDialogResult.Cancel
+                If Not picker.ShowDialog().GetValueOrDefault() Then Return CommonFileDialogResult.Cancel
                 FileNames.AddRange(picker.FileNames)
             End If
             Return CommonFileDialogResult.Ok
