@@ -929,6 +929,9 @@ Public Class MainWindow
                 Select Case item(0)
                     Case "/"c, "-"c
 
+                        ' "/" options are read in their "-" form.
+                        item = "-" & item.Substring(1)
+
                         ' The first matching Case wins. StartsWith cases accept a "=value" suffix,
                         ' while Equals cases need the exact word.
                         Select Case True
