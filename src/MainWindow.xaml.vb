@@ -280,8 +280,8 @@ Public Class MainWindow
                     'ファイルをチョイス
                     DialogBox.Title = "ファイルを開く"
                     DialogBox.Multiselect = True
-                    For Each fileterItem In FilterPack
-                        DialogBox.Filters.Add(fileterItem)
+                    For Each filterItem In FilterPack
+                        DialogBox.Filters.Add(filterItem)
                     Next
                     'ダイアログを表示して返答がOKなら
                     If DialogBox.ShowDialog = CommonFileDialogResult.Ok Then
