@@ -586,12 +586,12 @@ Public Class MainWindow
     Private Sub Expand_Executed(sender As Object, e As ExecutedRoutedEventArgs)
 
         'どちらかでも展開されている場合は相手に切り替える
-        Dim ary As Boolean() = {OperationConsole.IsExpanded, MediaConsole.IsExpanded}
+        Dim wasExpanded As Boolean() = {OperationConsole.IsExpanded, MediaConsole.IsExpanded}
 
         ' Cycles both open, operations only, neither: both open gives operations only, operations
         ' only gives neither, neither gives both, and list only gives operations only.
-        OperationConsole.IsExpanded = (Not ary(0)) Or ary(1)
-        MediaConsole.IsExpanded = Not (ary(0) Or ary(1))
+        OperationConsole.IsExpanded = (Not wasExpanded(0)) Or wasExpanded(1)
+        MediaConsole.IsExpanded = Not (wasExpanded(0) Or wasExpanded(1))
 
     End Sub
     Private Sub Expand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
