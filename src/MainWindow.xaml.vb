@@ -725,7 +725,7 @@ Public Class MainWindow
 
 #Region "フルスクリーン切り替え"
     'ボタン操作
-    Private WorkingArea As WindowState
+    Private StateBeforeFullScreen As WindowState
 
     ''' <summary>
     ''' The ToggleButton and the checkable MenuItem have already flipped their own IsChecked when
@@ -754,7 +754,7 @@ Public Class MainWindow
         If FullButton.IsChecked Then
 
             '現在の状態を記録
-            WorkingArea = WindowState
+            StateBeforeFullScreen = WindowState
 
             '全画面化
             WindowStyle = Windows.WindowStyle.None
@@ -765,7 +765,7 @@ Public Class MainWindow
             WindowStyle = Windows.WindowStyle.SingleBorderWindow
             ' Restores the state recorded on entering full screen, e.g. Maximized rather than
             ' Normal.
-            WindowState = WorkingArea
+            WindowState = StateBeforeFullScreen
 
         End If
     End Sub
