@@ -777,7 +777,7 @@ Public Class MainWindow
     '移動属性設定
     Private Sub Window_DragOver(sender As Object, e As DragEventArgs)
         ' Only file drops are accepted, shown as a link.
-        e.Effects = If(CBool(e.Data.GetDataPresent(DataFormats.FileDrop)),
+        e.Effects = If(e.Data.GetDataPresent(DataFormats.FileDrop),
                         DragDropEffects.Link,
                         DragDropEffects.None)
         e.Handled = True
@@ -789,8 +789,7 @@ Public Class MainWindow
         'データがある場合
         If e.Data.GetDataPresent(DataFormats.FileDrop) Then
             Activate()
-            Dim dropFiles As String() = CType(e.Data.GetData(DataFormats.FileDrop), String())
-            OpenDirectory(dropFiles)
+            OpenDirectory(CType(e.Data.GetData(DataFormats.FileDrop), String()))
         End If
 
     End Sub
