@@ -358,7 +358,7 @@ Public Class MainWindow
 
         'パラメーターでHomeならHOMEルーチンを実行
         If e.Parameter = "home" Then
-            ViewScreen.Position = New TimeSpan(0, 0, 0)
+            ViewScreen.Position = TimeSpan.Zero
             Return
         End If
 
